@@ -38,6 +38,22 @@ Public Class IVMBDrift : Inherits Script
 
     Dim MIN_DRIFT_VALUE As Single
 
+    ''' <summary>
+    ''' The host creates the script: the HUD texts are made, the handlers attached and the console
+    ''' commands bound.
+    ''' </summary>
+    Public Sub New()
+        HUD = New DrawString
+        CSCORE = New DrawString
+        SCORE_A = New DrawString
+        AddHandler Tick, AddressOf IVMBDrift_Tick
+        AddHandler KeyDown, AddressOf IVMBDrift_KeyDown
+        BindConsoleCommand("driftupd", AddressOf driftupd)
+        BindConsoleCommand("tri", AddressOf tri)
+        BindConsoleCommand("tr", AddressOf tr)
+        BindConsoleCommand("trB", AddressOf trB)
+    End Sub
+
     Public Sub drawMap()
 
     End Sub
