@@ -103,9 +103,9 @@ Public Class CEntity
     Public ReadOnly Property CollistionVector() As GTA.Vector3
         Get
             'Get each piece of the Vector3
-            Dim Vect1 As Single = Functions.GetInt(&H190, getAddress()) 'CEntity
-            Dim Vect2 As Single = Functions.GetInt(&H194, getAddress()) 'CEntity
-            Dim Vect3 As Single = Functions.GetInt(&H198, getAddress()) 'CEntity
+            Dim Vect1 As Single = Functions.GetFloat(&H190, getAddress()) 'CEntity
+            Dim Vect2 As Single = Functions.GetFloat(&H194, getAddress()) 'CEntity
+            Dim Vect3 As Single = Functions.GetFloat(&H198, getAddress()) 'CEntity
 
             Dim V As New GTA.Vector3(Vect1, Vect2, Vect3)
             Return V

@@ -82,6 +82,9 @@ Public Class CHandlingData
         Dim mid As GTA.base.iAddressableObject = GTA.Game.LocalPlayer.Character.CurrentVehicle
         Dim modelID As Integer = Functions.GetByte(CEntity.EntityOffset.ModelID, mid.MemoryAddress)
         Dim handlingIndexOldOriginalValue As Integer = CModelInfo.readModelInfoInt(CInt(modelID), CModelInfo.ModelOffsets.HandlingIndex)
+        For Each field As Integer In vals
+            Functions.SetInt(field, arrayHandlin2Ptr, Functions.GetInt(field, arrayHandling))
+        Next
     End Sub
 
     ''' <summary>
