@@ -43,7 +43,7 @@ Public Class CEntity
 
     Public ReadOnly Property ModelIndex() As Integer
         Get
-            Return Functions.GetInt(getAddress(), &H2E) 'CGameObject
+            Return Functions.GetInt(&H2E, getAddress()) 'CGameObject
         End Get
     End Property
 

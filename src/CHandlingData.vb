@@ -252,7 +252,7 @@ Public Class CHandlingData
         ' whatever is left unfilled.
         Dim CharArr(16) As Char
         Dim i As Integer = 0
-        Dim lastLetter As Integer = 0
+        Dim lastLetter As Integer = -1
         While i < 16
             CharArr(i) = Convert.ToChar(Functions.GetByte(i, handlingPointer))
             ' Reading stops at the first byte that is neither a letter nor a digit. Names

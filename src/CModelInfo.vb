@@ -43,11 +43,11 @@ Public Class CModelInfo
     End Function
 
     ''' <summary>
-    ''' This writes value converted to Single through setModelInfoFloat, so the field receives 4
-    ''' bytes of float bits, not a single byte.
+    ''' This writes the low byte of value into the field's first byte; the three bytes after it keep
+    ''' their values.
     ''' </summary>
     Shared Sub writeModelInfoByte(ByVal modelID As Integer, ByVal mOffsets As ModelOffsets, ByVal value As Integer)
-        Functions.setModelInfoFloat(modelID, 23032752, CInt(mOffsets), CSng(value))
+        Functions.setModelInfoInt(modelID, 23032752, CInt(mOffsets), (readModelInfoInt(modelID, mOffsets) And &HFFFFFF00) Or (value And &HFF))
     End Sub
 
     ''' <summary>

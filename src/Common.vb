@@ -306,7 +306,7 @@ Module Common
                 Dim modelId As Integer = Functions.GetByte(&H2E, Car.MemoryAddress)
                 Dim handlingId As Integer = readModelInfoInt(modelId, ModelOffsets.HandlingIndex)
                 If draw_ty Then
-                    If e.Count = 2 Then
+                    If e.Count >= 2 Then
                         Game.Console.Print("goody")
                         If Integer.Parse(e.Item(1)) > 0 Then
                             Functions.SetFloat(searchOffset, Integer.Parse(e.Item(1)), Single.Parse(e.Item(0)))

@@ -51,9 +51,9 @@ Public Class VisualEffect
     Public Sub StartOnPedBone(ByVal EffectName As String, ByVal TargetPed As Ped, ByVal Bone As Bone, Optional ByVal Offset As Vector3 = Nothing, Optional ByVal Size As Single = 1, Optional ByVal Rotation As Vector3 = Nothing)
         Dim val As Integer
         If (Rotation = New Vector3) Then
-            val = Native.Function.Call(Of Integer)("START_PTFX_ON_PED_BONE", EffectName, TargetPed, 0, 0, 0, 0, 1000.0F, 0, CInt(Bone), Size)
+            val = Native.Function.Call(Of Integer)("START_PTFX_ON_PED_BONE", EffectName, TargetPed, Offset.X, Offset.Y, Offset.Z, 0, 1000.0F, 0, CInt(Bone), Size)
         Else
-            val = Native.Function.Call(Of Integer)("START_PTFX_ON_PED_BONE", EffectName, TargetPed, 0, 0, 0, 0, CType((Rotation.X), Single), CType((Rotation.Y), Single), CInt(Bone), Size)
+            val = Native.Function.Call(Of Integer)("START_PTFX_ON_PED_BONE", EffectName, TargetPed, Offset.X, Offset.Y, Offset.Z, CType((Rotation.X), Single), CType((Rotation.Y), Single), CType((Rotation.Z), Single), CInt(Bone), Size)
         End If
         ' A -1 result leaves Handle unchanged, so a failed start keeps any earlier handle.
         If (val <> -1) Then

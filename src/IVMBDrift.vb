@@ -89,7 +89,7 @@ Public Class IVMBDrift : Inherits Script
                         Player.Money -= COIN_PRICE
                     End If
                     COINS = COINS + 1
-                    TOTAL_SCORE = 0
+                    If Not GAME_STARTED Then TOTAL_SCORE = 0
                     ' Each coin adds a minute from now. Pressing with one coin left makes COINS 2
                     ' and sets the end to now + 120000 ms.
                     GAME_END_TIME = getTimerA() + (60000 * COINS)

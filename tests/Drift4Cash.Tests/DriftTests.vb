@@ -24,13 +24,16 @@ Public Class DriftTests
 
     <Fact>
     Public Sub TheCoinIsChargedOnlyOverTenAndEachCoinAddsAMinute()
-        Start("COIN_PRICE=15")
+        Dim car As Vehicle = Start("COIN_PRICE=15")
         Game.LocalPlayer.Money = 10
         Script.PressKey(Keys.Enter)
+        Drift(car)
+        Game.AdvanceClock(3100)
         Script.PressKey(Keys.Enter)
         Game.AdvanceClock(1000)
         Assert.Equal(10, Game.LocalPlayer.Money)
         Assert.NotNull(Drawn("119 seconds to go"))
+        Assert.NotNull(Drawn("SCORE: 6000"))
     End Sub
 
     <Fact>

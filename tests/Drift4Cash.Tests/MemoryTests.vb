@@ -36,13 +36,14 @@ Public Class MemoryTests
     <Fact>
     Public Sub ModelInfoIsReachedThroughTheModelTable()
         Functions.SetInt(5 * 4, 23032752, &H32000000)
+        Functions.SetInt(&H3C, &H32000000, &H7060504)
         CModelInfo.writeModelInfoInt(5, CModelInfo.ModelOffsets.HandlingIndex, 42)
         CModelInfo.writeModelInfoFloat(5, CModelInfo.ModelOffsets.CameraZ, 2.5F)
         CModelInfo.writeModelInfoByte(5, CModelInfo.ModelOffsets.Hash, 3)
         Assert.Equal(42, Functions.GetInt(&H8C, &H32000000))
         Assert.Equal(42, CModelInfo.readModelInfoInt(5, CModelInfo.ModelOffsets.HandlingIndex))
         Assert.Equal(2.5F, CModelInfo.readModelInfoFloat(5, CModelInfo.ModelOffsets.CameraZ))
-        Assert.Equal(3.0F, Functions.GetFloat(&H3C, &H32000000))
+        Assert.Equal(&H7060503, Functions.GetInt(&H3C, &H32000000))
     End Sub
 
     ''' <summary>
@@ -126,14 +127,17 @@ Public Class MemoryTests
         Assert.Equal({started, "fade", 0.5F}, Native.Function.Calls.Last().Arguments)
         effect.StartOnVehicle("smoke", New Vehicle())
         effect.StartOnObject("spark", New GTA.Object())
-        effect.StartOnPedBone("blood", New Ped(), Bone.Head)
-        Assert.Equal(started + 3, effect.Handle)
+        effect.StartOnPedBone("blood", New Ped(), Bone.Head, New Vector3(1, 2, 3))
+        Assert.Equal({1.0F, 2.0F, 3.0F}, Native.Function.Calls.Last().Arguments.Skip(2).Take(3).Cast(Of Single))
+        effect.StartOnPedBone("blood", New Ped(), Bone.Head, New Vector3(1, 2, 3), 1, New Vector3(4, 5, 6))
+        Assert.Equal({1.0F, 2.0F, 3.0F, 4.0F, 5.0F, 6.0F}, Native.Function.Calls.Last().Arguments.Skip(2).Take(6).Cast(Of Single))
+        Assert.Equal(started + 4, effect.Handle)
         VisualEffect.Trigger("sparks", New Vector3())
         VisualEffect.TriggerOnVehicle(New Vehicle(), "sparks", New Vector3())
-        Assert.Equal(started + 3, effect.Handle)
+        Assert.Equal(started + 4, effect.Handle)
         effect.Delete()
         Assert.Equal(-1, effect.Handle)
-        Assert.Equal({started + 3}, Native.Function.Calls.Last().Arguments)
+        Assert.Equal({started + 4}, Native.Function.Calls.Last().Arguments)
 
         Dim held As New VisualEffect
         held.Start("fire", New Vector3())
