@@ -100,7 +100,7 @@ Public Class CEntity
     ''' This is the last vector of the impact that this instance came into contact with. For a peds this would most 
     ''' likely be when the ped was shot, so you can spawn a blood particle at that location.
     ''' </summary>
-    Public ReadOnly Property CollistionVector() As GTA.Vector3
+    Public ReadOnly Property CollisionVector() As GTA.Vector3
         Get
             'Get each piece of the Vector3
             Dim Vect1 As Single = Functions.GetFloat(&H190, getAddress()) 'CEntity

@@ -24,7 +24,7 @@ Public Class MemoryTests
         Assert.Equal(11, entity.CollidedEntity)
         Assert.Equal(12, entity.DamagedEntity)
         Assert.Equal(13, CInt(entity.DamagedWeapon))
-        Assert.Equal(New Vector3(1.5F, 2.5F, -3.5F), entity.CollistionVector)
+        Assert.Equal(New Vector3(1.5F, 2.5F, -3.5F), entity.CollisionVector)
         Assert.Equal(&H9D, entity.getEntityByte(CEntity.EntityOffset.EntityType))
         Assert.Equal(11, entity.getEntityInt(CEntity.EntityOffset.LastCollidedEntity))
         Assert.Equal(250, entity.getEntityFloat(CEntity.EntityOffset.EntityHealth))
