@@ -43,7 +43,7 @@ Public Class CEntity
 
     Public ReadOnly Property ModelIndex() As Integer
         Get
-            Return Functions.GetInt(&H2E, getAddress()) 'CGameObject
+            Return Functions.GetInt(EntityOffset.ModelID, getAddress()) 'CGameObject
         End Get
     End Property
 
@@ -57,10 +57,10 @@ Public Class CEntity
     ''' <returns>The maximum health for the instance (same value as armour for Ped instances).</returns>
     Public Property Health() As Single
         Get
-            Return Functions.GetFloat(&H1F0, getAddress()) 'CEntity
+            Return Functions.GetFloat(EntityOffset.EntityHealth, getAddress()) 'CEntity
         End Get
         Set(ByVal value As Single)
-            Functions.SetFloat(&H1F0, getAddress(), value) 'CEntity
+            Functions.SetFloat(EntityOffset.EntityHealth, getAddress(), value) 'CEntity
         End Set
     End Property
 
@@ -70,7 +70,7 @@ Public Class CEntity
     ''' </summary>
     Public ReadOnly Property CollidedEntity() As Integer
         Get
-            Return Functions.GetInt(&H154, getAddress()) 'CPed
+            Return Functions.GetInt(EntityOffset.LastCollidedEntity, getAddress()) 'CPed
         End Get
     End Property
 
@@ -80,7 +80,7 @@ Public Class CEntity
     ''' </summary>
     Public ReadOnly Property DamagedEntity() As Integer
         Get
-            Return Functions.GetInt(&H1E4, getAddress()) 'CEntity
+            Return Functions.GetInt(EntityOffset.LastDamagedEntity, getAddress()) 'CEntity
         End Get
     End Property
 
@@ -90,7 +90,7 @@ Public Class CEntity
     ''' </summary>
     Public ReadOnly Property DamagedWeapon() As GTA.Weapon
         Get
-            Return Functions.GetInt(&H1EC, getAddress()) 'CEntity (Actually contains the memory to the address of the
+            Return Functions.GetInt(EntityOffset.LastDamagedWeapon, getAddress()) 'CEntity (Actually contains the memory to the address of the
             'last weapon that did damage, but since we know the hash is at offset &H10, I decided to store the hash
             'instead of the index).
         End Get
@@ -103,9 +103,9 @@ Public Class CEntity
     Public ReadOnly Property CollisionVector() As GTA.Vector3
         Get
             'Get each piece of the Vector3
-            Dim Vect1 As Single = Functions.GetFloat(&H190, getAddress()) 'CEntity
-            Dim Vect2 As Single = Functions.GetFloat(&H194, getAddress()) 'CEntity
-            Dim Vect3 As Single = Functions.GetFloat(&H198, getAddress()) 'CEntity
+            Dim Vect1 As Single = Functions.GetFloat(EntityOffset.LastDamageVectorX, getAddress()) 'CEntity
+            Dim Vect2 As Single = Functions.GetFloat(EntityOffset.LastDamageVectorY, getAddress()) 'CEntity
+            Dim Vect3 As Single = Functions.GetFloat(EntityOffset.LastDamageVectorZ, getAddress()) 'CEntity
 
             Dim V As New GTA.Vector3(Vect1, Vect2, Vect3)
             Return V
@@ -127,7 +127,7 @@ Public Class CEntity
             ' Only the single byte at &H28 is read and cast to EntityType. A byte not listed
             ' in the enum still comes back as its raw number, because VB enums accept any
             ' value of their underlying type.
-            Return Functions.GetByte(&H28, getAddress()) 'Entity than Turf
+            Return Functions.GetByte(EntityOffset.EntityType, getAddress()) 'Entity than Turf
         End Get
     End Property
 

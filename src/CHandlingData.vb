@@ -17,10 +17,6 @@ Public Class CHandlingData
 
         m_fGearboxPowerX = &H38
         m_fDriveInertia = &H3C
-        ''' <summary>
-        ''' getNumberofGears and setNumberofGears use &amp;H40 as a literal, so moving this
-        ''' offset means changing them too.
-        ''' </summary>
         m_nDriveGears = &H40
         m_fDriveForce = &H44
         m_fGearboxQuickness = &H48
@@ -209,7 +205,7 @@ Public Class CHandlingData
 
 
     ''' <summary>
-    ''' Reads only the low byte at &amp;H40 (m_nDriveGears). Returns 0 for a missing vehicle.
+    ''' Reads only the low byte of m_nDriveGears. Returns 0 for a missing vehicle.
     ''' </summary>
     Shared Function getNumberofGears(ByVal veh As GTA.Vehicle) As Integer
         If (Not GTA.Game.Exists(veh)) Then
@@ -226,7 +222,7 @@ Public Class CHandlingData
             offset = CVehicle.EntityOffset.CBikeHandlingStruct
         End If
         Dim realHandling As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
-        Return Functions.GetByte(&H40, realHandling)
+        Return Functions.GetByte(CVehicleInfo.m_nDriveGears, realHandling)
     End Function
 
     ''' <summary>
@@ -286,7 +282,7 @@ Public Class CHandlingData
         Dim realHandling As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
         ' CByte throws OverflowException outside 0 to 255, so numberOfGears must be in that
         ' range.
-        Functions.SetByte(&H40, realHandling, CByte(numberOfGears))
+        Functions.SetByte(CVehicleInfo.m_nDriveGears, realHandling, CByte(numberOfGears))
 
     End Sub
 
@@ -309,7 +305,7 @@ Public Class CHandlingData
         Dim realHandling As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
         ' Example: Reverse writes &H54 and Seventh writes &H70. gear is not range-checked
         ' here, so only GearRatio members keep the write inside the gear fields.
-        Functions.SetFloat(&H54 + 4 * CInt(gear), realHandling, Value)
+        Functions.SetFloat(CVehicleInfo.m_fGearReverse + 4 * CInt(gear), realHandling, Value)
     End Sub
 
     Shared Function getGearRatio(ByVal veh As GTA.Vehicle, ByVal gear As GearRatio) As Single
@@ -318,7 +314,7 @@ Public Class CHandlingData
         End If
         ' Values above 7 (Seventh) return 0 without reading, which keeps the read within the
         ' gear table.
-        If (gear > 7) Then
+        If (gear > GearRatio.Seventh) Then
             Return Nothing
         End If
         Dim mid As GTA.base.iAddressableObject = veh
@@ -332,6 +328,6 @@ Public Class CHandlingData
             offset = CVehicle.EntityOffset.CBikeHandlingStruct
         End If
         Dim realHandling As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
-        Return Functions.GetFloat(&H54 + 4 * CInt(gear), realHandling)
+        Return Functions.GetFloat(CVehicleInfo.m_fGearReverse + 4 * CInt(gear), realHandling)
     End Function
 End Class

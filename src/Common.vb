@@ -119,7 +119,7 @@ Module Common
             If codeSwitchArray.Count > id And id >= 0 Then
                 If Game.LocalPlayer.Character.isSittingInVehicle = False Then Exit Sub
                 Dim Car As base.iAddressableObject = Game.LocalPlayer.Character.CurrentVehicle
-                Dim modelId As Integer = Functions.GetByte(&H2E, Car.MemoryAddress)
+                Dim modelId As Integer = Functions.GetByte(CEntity.EntityOffset.ModelID, Car.MemoryAddress)
                 Dim codeSwitchAction As codeSwitch = codeSwitchArray(id)
                 ' An interval of zero or more makes the switch a toggle. An interval of -1, the
                 ' constructors' default, ignores toggleEnable and writes on every call.
@@ -281,9 +281,8 @@ Module Common
         If e.Count >= 1 Then
             If IsNumeric(e.Item(0)) Then
                 Dim Car As base.iAddressableObject = Game.LocalPlayer.Character.CurrentVehicle
-                ' The byte at &H2E of the vehicle is used as the model index for the model-info
-                ' lookups.
-                Dim modelId As Integer = Functions.GetByte(&H2E, Car.MemoryAddress)
+                ' The vehicle's ModelID byte is used as the model index for the model-info lookups.
+                Dim modelId As Integer = Functions.GetByte(CEntity.EntityOffset.ModelID, Car.MemoryAddress)
                 Dim handlingId As Integer = readModelInfoInt(modelId, ModelOffsets.HandlingIndex)
                 If draw_ty Then
                     Functions.SetInt(searchOffset, Car.MemoryAddress, Integer.Parse(e.Item(0)))
@@ -303,7 +302,7 @@ Module Common
         If e.Count >= 1 Then
             If IsNumeric(e.Item(0)) Then
                 Dim Car As base.iAddressableObject = Game.LocalPlayer.Character.CurrentVehicle
-                Dim modelId As Integer = Functions.GetByte(&H2E, Car.MemoryAddress)
+                Dim modelId As Integer = Functions.GetByte(CEntity.EntityOffset.ModelID, Car.MemoryAddress)
                 Dim handlingId As Integer = readModelInfoInt(modelId, ModelOffsets.HandlingIndex)
                 If draw_ty Then
                     If e.Count >= 2 Then
@@ -334,7 +333,7 @@ Module Common
         If e.Count >= 1 Then
             If IsNumeric(e.Item(0)) Then
                 Dim Car As base.iAddressableObject = Game.LocalPlayer.Character.CurrentVehicle
-                Dim modelId As Integer = Functions.GetByte(&H2E, Car.MemoryAddress)
+                Dim modelId As Integer = Functions.GetByte(CEntity.EntityOffset.ModelID, Car.MemoryAddress)
                 If draw_ty Then
                     If e.Count = 2 Then
                         Game.Console.Print("goody")

@@ -60,12 +60,12 @@ Public Class IVMBDrift : Inherits Script
 
 
     ''' <summary>
-    ''' Reads the floats at offsets 400, 404 and 408 from the given address as X, Y and Z.
+    ''' Reads the last damage vector's X, Y and Z floats from the entity at the given address.
     ''' </summary>
     Function getDamagePos(ByVal add As Integer) As GTA.Vector3
-        Dim v1 As Single = Functions.GetFloat(400, add)
-        Dim v2 As Single = Functions.GetFloat(404, add)
-        Dim v3 As Single = Functions.GetFloat(408, add)
+        Dim v1 As Single = Functions.GetFloat(CEntity.EntityOffset.LastDamageVectorX, add)
+        Dim v2 As Single = Functions.GetFloat(CEntity.EntityOffset.LastDamageVectorY, add)
+        Dim v3 As Single = Functions.GetFloat(CEntity.EntityOffset.LastDamageVectorZ, add)
         Return New Vector3(v1, v2, v3)
     End Function
     Private Sub IVMBDrift_KeyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs)
@@ -136,14 +136,14 @@ Public Class IVMBDrift : Inherits Script
                 ' The factor 3.6 converts m/s to km/h, so the thresholds 5, 20 and 30 below are in
                 ' km/h.
                 Dim SPEED As Single = Player.Character.CurrentVehicle.Speed * 3.6
-                Dim colll As Byte = Functions.GetByte(336, .MemoryAddress)
+                Dim colll As Byte = Functions.GetByte(CEntity.EntityOffset.HasCollidedWithAnything, .MemoryAddress)
 
-                ' A collision whose referenced byte at offset 40 reads 77 is not counted. Sparks
-                ' are still spawned at the damage position.
+                ' A collision whose last damaged entity is the world is not counted. Sparks are
+                ' still spawned at the damage position.
                 If colll > 0 Then
-                    Dim add As Integer = Functions.GetInt(484, .MemoryAddress)
+                    Dim add As Integer = Functions.GetInt(CEntity.EntityOffset.LastDamagedEntity, .MemoryAddress)
 
-                    If Functions.GetByte(40, add) = 77 Then
+                    If Functions.GetByte(CEntity.EntityOffset.EntityType, add) = CEntity.EntityType.World Then
                         colll = 0
                     End If
                     VisualEffect.Trigger("veh_train_sparks", getDamagePos(.MemoryAddress))
@@ -161,10 +161,10 @@ Public Class IVMBDrift : Inherits Script
                     debugThis("" & DRIFT_SCORE & " x " & MULTIPLIER, " x " & MULTIPLIER)
 
 
-                    Dim add As Integer = Functions.GetInt(340, .MemoryAddress)
+                    Dim add As Integer = Functions.GetInt(CEntity.EntityOffset.LastCollidedEntity, .MemoryAddress)
 
-                    If Functions.GetByte(40, add) = 221 Then
-                        Functions.SetFloat(496, add, 1000)
+                    If Functions.GetByte(CEntity.EntityOffset.EntityType, add) = CEntity.EntityType.Pedestrian Then
+                        Functions.SetFloat(CEntity.EntityOffset.EntityHealth, add, 1000)
                     End If
                 ElseIf colll = 0 And SPEED < 20 And DRIFT_ON Then
                     playSound("CASH_REGISTER_OPEN", 1)
