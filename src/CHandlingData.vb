@@ -73,13 +73,13 @@ Public Class CHandlingData
     End Enum
     Shared Sub copyHandlingTo(ByVal srcHandlingID As Integer, ByVal destHandlingID As Integer)
         Dim vals = [Enum].GetValues(GetType(CVehicleInfo))
-        Dim arrayHandling As Integer = Functions.getAddressOfArray(srcHandlingID)
-        Dim arrayHandlin2Ptr As Integer = Functions.getAddressOfArray(destHandlingID)
+        Dim srcHandling As Integer = Functions.getAddressOfArray(srcHandlingID)
+        Dim destHandling As Integer = Functions.getAddressOfArray(destHandlingID)
         Dim mid As GTA.base.iAddressableObject = GTA.Game.LocalPlayer.Character.CurrentVehicle
         Dim modelID As Integer = Functions.GetByte(CEntity.EntityOffset.ModelID, mid.MemoryAddress)
-        Dim handlingIndexOldOriginalValue As Integer = CModelInfo.readModelInfoInt(CInt(modelID), CModelInfo.ModelOffsets.HandlingIndex)
+        Dim handlingIndex As Integer = CModelInfo.readModelInfoInt(CInt(modelID), CModelInfo.ModelOffsets.HandlingIndex)
         For Each field As Integer In vals
-            Functions.SetInt(field, arrayHandlin2Ptr, Functions.GetInt(field, arrayHandling))
+            Functions.SetInt(field, destHandling, Functions.GetInt(field, srcHandling))
         Next
     End Sub
 
@@ -183,7 +183,7 @@ Public Class CHandlingData
     ''' Writes 4 bytes at the offset. Used on a float field, it stores the integer's bits rather
     ''' than a converted number.
     ''' </summary>
-    Shared Sub setModelHandlingInt(ByVal veh As GTA.Vehicle, ByVal mhandling As CVehicleInfo, ByVal fl As Integer)
+    Shared Sub setModelHandlingInt(ByVal veh As GTA.Vehicle, ByVal mhandling As CVehicleInfo, ByVal value As Integer)
         If (Not GTA.Game.Exists(veh)) Then
             Return
         End If
@@ -200,7 +200,7 @@ Public Class CHandlingData
 
 
         Dim realHandling As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
-        Functions.SetInt(CInt(mhandling), realHandling, fl)
+        Functions.SetInt(CInt(mhandling), realHandling, value)
     End Sub
 
 

@@ -70,9 +70,9 @@ Public Class CModelInfo
     Shared Function getModelInfoFloat(ByVal mdoelId As Integer) As Single
         Dim mid As GTA.base.iAddressableObject = GTA.Game.LocalPlayer.Character.CurrentVehicle
         Dim modelID As Integer = Functions.GetByte(CEntity.EntityOffset.ModelID, mid.MemoryAddress)
-        Dim handlingIndexOldOriginalValue As Integer = readModelInfoInt(CInt(modelID), CModelInfo.ModelOffsets.HandlingIndex)
-        GTA.Game.Console.Print(CStr(handlingIndexOldOriginalValue))
-        Dim mhandling As Integer = Functions.getAddressOfArray(handlingIndexOldOriginalValue)
+        Dim handlingIndex As Integer = readModelInfoInt(CInt(modelID), CModelInfo.ModelOffsets.HandlingIndex)
+        GTA.Game.Console.Print(CStr(handlingIndex))
+        Dim mhandling As Integer = Functions.getAddressOfArray(handlingIndex)
         Return 0
     End Function
 

@@ -10,7 +10,7 @@ Module Common
     ''' <summary>
     ''' True targets the vehicle instance in the console commands, and False targets handling data.
     ''' </summary>
-    Public draw_ty As Boolean = True
+    Public writeToVehicle As Boolean = True
     ''' <summary>
     ''' Offset used by the tri, tr and trB console commands.
     ''' </summary>
@@ -265,17 +265,17 @@ Module Common
     ''' </summary>
     Public Function getWheelPos(add As Integer, wheelID As Integer) As Vector3
         Dim f As Single
-        Dim tWheelID As Integer = 0
-        If wheelID > 0 Then tWheelID = wheelID * 368
-        f = Functions.GetFloat(&H15B0 + tWheelID, add)
-        Dim f2 As Single = Functions.GetFloat(&H15B4 + tWheelID, add)
-        Dim f3 As Single = Functions.GetFloat(&H15B8 + tWheelID, add)
+        Dim wheelOffset As Integer = 0
+        If wheelID > 0 Then wheelOffset = wheelID * 368
+        f = Functions.GetFloat(&H15B0 + wheelOffset, add)
+        Dim f2 As Single = Functions.GetFloat(&H15B4 + wheelOffset, add)
+        Dim f3 As Single = Functions.GetFloat(&H15B8 + wheelOffset, add)
         Return New Vector3(f, f2, f3)
     End Function
 
     ''' <summary>
-    ''' Console command that writes an integer at searchOffset. When draw_ty is set it goes into the
-    ''' vehicle instance, otherwise into handling data. The player must be in a vehicle.
+    ''' Console command that writes an integer at searchOffset. When writeToVehicle is set it goes
+    ''' into the vehicle instance, otherwise into handling data. The player must be in a vehicle.
     ''' </summary>
     Public Sub tri(e As GTA.ParameterCollection)
         If e.Count >= 1 Then
@@ -284,7 +284,7 @@ Module Common
                 ' The vehicle's ModelID byte is used as the model index for the model-info lookups.
                 Dim modelId As Integer = Functions.GetByte(CEntity.EntityOffset.ModelID, Car.MemoryAddress)
                 Dim handlingId As Integer = readModelInfoInt(modelId, ModelOffsets.HandlingIndex)
-                If draw_ty Then
+                If writeToVehicle Then
                     Functions.SetInt(searchOffset, Car.MemoryAddress, Integer.Parse(e.Item(0)))
                 Else
                     setModelHandlingInt(Game.LocalPlayer.Character.CurrentVehicle, searchOffset, Integer.Parse(e.Item(0)))
@@ -304,7 +304,7 @@ Module Common
                 Dim Car As base.iAddressableObject = Game.LocalPlayer.Character.CurrentVehicle
                 Dim modelId As Integer = Functions.GetByte(CEntity.EntityOffset.ModelID, Car.MemoryAddress)
                 Dim handlingId As Integer = readModelInfoInt(modelId, ModelOffsets.HandlingIndex)
-                If draw_ty Then
+                If writeToVehicle Then
                     If e.Count >= 2 Then
                         Game.Console.Print("goody")
                         If Integer.Parse(e.Item(1)) > 0 Then
@@ -334,7 +334,7 @@ Module Common
             If IsNumeric(e.Item(0)) Then
                 Dim Car As base.iAddressableObject = Game.LocalPlayer.Character.CurrentVehicle
                 Dim modelId As Integer = Functions.GetByte(CEntity.EntityOffset.ModelID, Car.MemoryAddress)
-                If draw_ty Then
+                If writeToVehicle Then
                     If e.Count = 2 Then
                         Game.Console.Print("goody")
                         If Integer.Parse(e.Item(1)) > 0 Then

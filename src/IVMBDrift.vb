@@ -132,26 +132,26 @@ Public Class IVMBDrift : Inherits Script
                 wheelLR = Functions.GetByte(3036, .MemoryAddress)
                 wheelRR = Functions.GetByte(3040, .MemoryAddress)
 
-                Dim bHandBrake As Single = Functions.GetFloat(1896, .MemoryAddress)
+                Dim handBrake As Single = Functions.GetFloat(1896, .MemoryAddress)
                 ' The factor 3.6 converts m/s to km/h, so the thresholds 5, 20 and 30 below are in
                 ' km/h.
                 Dim SPEED As Single = Player.Character.CurrentVehicle.Speed * 3.6
-                Dim colll As Byte = Functions.GetByte(CEntity.EntityOffset.HasCollidedWithAnything, .MemoryAddress)
+                Dim collision As Byte = Functions.GetByte(CEntity.EntityOffset.HasCollidedWithAnything, .MemoryAddress)
 
                 ' A collision whose last damaged entity is the world is not counted. Sparks are
                 ' still spawned at the damage position.
-                If colll > 0 Then
+                If collision > 0 Then
                     Dim add As Integer = Functions.GetInt(CEntity.EntityOffset.LastDamagedEntity, .MemoryAddress)
 
                     If Functions.GetByte(CEntity.EntityOffset.EntityType, add) = CEntity.EntityType.World Then
-                        colll = 0
+                        collision = 0
                     End If
                     VisualEffect.Trigger("veh_train_sparks", getDamagePos(.MemoryAddress))
                 End If
 
                 ' A counted collision discards the unbanked score and multiplier, and nothing
                 ' reaches TOTAL_SCORE.
-                If colll > 0 Then
+                If collision > 0 Then
                     CSCORE.ForeColor = Red
                     DRIFT_SCORE = 0
                     DRIFTIN = False
@@ -166,7 +166,7 @@ Public Class IVMBDrift : Inherits Script
                     If Functions.GetByte(CEntity.EntityOffset.EntityType, add) = CEntity.EntityType.Pedestrian Then
                         Functions.SetFloat(CEntity.EntityOffset.EntityHealth, add, 1000)
                     End If
-                ElseIf colll = 0 And SPEED < 20 And DRIFT_ON Then
+                ElseIf collision = 0 And SPEED < 20 And DRIFT_ON Then
                     playSound("CASH_REGISTER_OPEN", 1)
                     'give him score.
                     TOTAL_SCORE = TOTAL_SCORE + (DRIFT_SCORE * MULTIPLIER)
@@ -193,7 +193,7 @@ Public Class IVMBDrift : Inherits Script
                     And Not wheelRR = CVehicle.WheelSurface.Grass _
                     And Not wheelRR = CVehicle.WheelSurface.Mud _
                     And Not wheelRR = CVehicle.WheelSurface.Sand _
-                    And colll = 0 Then
+                    And collision = 0 Then
 
                     ' This is reached only when no wheel is on grass, mud or sand and no collision
                     ' counts. Returning to such ground clears the out-of-bounds label.
@@ -203,15 +203,15 @@ Public Class IVMBDrift : Inherits Script
                     End If
 
                     If getTimerA() - DRIFT_END < 3000 Then
-                        Game.DisplayText("DRIFT LEVEL: " & bHandBrake)
+                        Game.DisplayText("DRIFT LEVEL: " & handBrake)
                     Else
                         Game.DisplayText("DRIFT LEVEL: " & 0)
                     End If
 
 
-                    ' Sliding means bHandBrake is above MIN_DRIFT_VALUE. That value is DIFFICULTY
+                    ' Sliding means handBrake is above MIN_DRIFT_VALUE. That value is DIFFICULTY
                     ' / 10 from the ini (3 gives 0.3) or is set by driftupd.
-                    If bHandBrake > MIN_DRIFT_VALUE Then
+                    If handBrake > MIN_DRIFT_VALUE Then
                         'brake is pressed
                         If SPEED > 5 And DRIFTIN = False Then
                             ' The combo timer restarts only when no multiplier has built up, so
