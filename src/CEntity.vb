@@ -107,8 +107,7 @@ Public Class CEntity
             Dim Vect2 As Single = Functions.GetFloat(EntityOffset.LastDamageVectorY, getAddress()) 'CEntity
             Dim Vect3 As Single = Functions.GetFloat(EntityOffset.LastDamageVectorZ, getAddress()) 'CEntity
 
-            Dim V As New GTA.Vector3(Vect1, Vect2, Vect3)
-            Return V
+            Return New GTA.Vector3(Vect1, Vect2, Vect3)
         End Get
     End Property
 
@@ -136,15 +135,15 @@ Public Class CEntity
     ''' getEntityInt returns its raw bits.
     ''' </summary>
     Public Function getEntityByte(Param As EntityOffset) As Byte
-        Return Functions.GetByte(CInt(Param), getAddress())
+        Return Functions.GetByte(Param, getAddress())
     End Function
 
     Public Function getEntityInt(Param As EntityOffset) As Integer
-        Return Functions.GetInt(CInt(Param), getAddress()) 'Entity
+        Return Functions.GetInt(Param, getAddress()) 'Entity
     End Function
 
     Public Function getEntityFloat(Param As EntityOffset) As Single
-        Return Functions.GetFloat(CInt(Param), getAddress()) 'Entity
+        Return Functions.GetFloat(Param, getAddress()) 'Entity
     End Function
 
     ''' <summary>

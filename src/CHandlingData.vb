@@ -77,7 +77,7 @@ Public Class CHandlingData
         Dim destHandling As Integer = Functions.getAddressOfArray(destHandlingID)
         Dim mid As GTA.base.iAddressableObject = GTA.Game.LocalPlayer.Character.CurrentVehicle
         Dim modelID As Integer = Functions.GetByte(CEntity.EntityOffset.ModelID, mid.MemoryAddress)
-        Dim handlingIndex As Integer = CModelInfo.readModelInfoInt(CInt(modelID), CModelInfo.ModelOffsets.HandlingIndex)
+        Dim handlingIndex As Integer = CModelInfo.readModelInfoInt(modelID, CModelInfo.ModelOffsets.HandlingIndex)
         For Each field As Integer In vals
             Functions.SetInt(field, destHandling, Functions.GetInt(field, srcHandling))
         Next
@@ -107,8 +107,8 @@ Public Class CHandlingData
         End If
         ' This is two reads. The first gets the pointer stored in the vehicle, and the second
         ' reads the field at mhandling inside the block it points to.
-        Dim realHandling As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
-        Return Functions.GetFloat(CInt(mhandling), realHandling)
+        Dim realHandling As Integer = Functions.GetInt(offset, mid.MemoryAddress)
+        Return Functions.GetFloat(mhandling, realHandling)
     End Function
 
     ''' <summary>
@@ -129,8 +129,8 @@ Public Class CHandlingData
         If (veh.Model.isBike()) Then
             offset = CVehicle.EntityOffset.CBikeHandlingStruct
         End If
-        Dim realHandling As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
-        Return Functions.GetInt(CInt(mhandling), realHandling)
+        Dim realHandling As Integer = Functions.GetInt(offset, mid.MemoryAddress)
+        Return Functions.GetInt(mhandling, realHandling)
     End Function
 
     ''' <summary>
@@ -151,8 +151,8 @@ Public Class CHandlingData
             offset = CVehicle.EntityOffset.CBikeHandlingStruct
         End If
 
-        Dim realHandling As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
-        Return Functions.GetByte(CInt(mhandling), realHandling)
+        Dim realHandling As Integer = Functions.GetInt(offset, mid.MemoryAddress)
+        Return Functions.GetByte(mhandling, realHandling)
     End Function
 
     ''' <summary>
@@ -175,8 +175,8 @@ Public Class CHandlingData
         End If
 
 
-        Dim realHandling As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
-        Functions.SetFloat(CInt(mhandling), realHandling, fl)
+        Dim realHandling As Integer = Functions.GetInt(offset, mid.MemoryAddress)
+        Functions.SetFloat(mhandling, realHandling, fl)
     End Sub
 
     ''' <summary>
@@ -199,8 +199,8 @@ Public Class CHandlingData
         End If
 
 
-        Dim realHandling As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
-        Functions.SetInt(CInt(mhandling), realHandling, value)
+        Dim realHandling As Integer = Functions.GetInt(offset, mid.MemoryAddress)
+        Functions.SetInt(mhandling, realHandling, value)
     End Sub
 
 
@@ -221,7 +221,7 @@ Public Class CHandlingData
         If (veh.Model.isBike()) Then
             offset = CVehicle.EntityOffset.CBikeHandlingStruct
         End If
-        Dim realHandling As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
+        Dim realHandling As Integer = Functions.GetInt(offset, mid.MemoryAddress)
         Return Functions.GetByte(CVehicleInfo.m_nDriveGears, realHandling)
     End Function
 
@@ -243,7 +243,7 @@ Public Class CHandlingData
         If (veh.Model.isBike()) Then
             offset = CVehicle.EntityOffset.CBikeHandlingStruct
         End If
-        Dim handlingPointer As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
+        Dim handlingPointer As Integer = Functions.GetInt(offset, mid.MemoryAddress)
         ' The array has 17 slots (0 to 16) but the loop fills at most 16. Substring cuts off
         ' whatever is left unfilled.
         Dim CharArr(16) As Char
@@ -260,7 +260,7 @@ Public Class CHandlingData
             i += 1
         End While
         ' Example: bytes "A", "B", "C", 0 leave lastLetter at 2 and return "ABC".
-        Return Convert.ToString(New String(CharArr)).Substring(0, lastLetter + 1)
+        Return New String(CharArr).Substring(0, lastLetter + 1)
     End Function
 
     Shared Sub setNumberofGears(ByVal veh As GTA.Vehicle, ByVal numberOfGears As Integer)
@@ -279,7 +279,7 @@ Public Class CHandlingData
         End If
 
 
-        Dim realHandling As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
+        Dim realHandling As Integer = Functions.GetInt(offset, mid.MemoryAddress)
         ' CByte throws OverflowException outside 0 to 255, so numberOfGears must be in that
         ' range.
         Functions.SetByte(CVehicleInfo.m_nDriveGears, realHandling, CByte(numberOfGears))
@@ -302,10 +302,10 @@ Public Class CHandlingData
         End If
 
 
-        Dim realHandling As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
+        Dim realHandling As Integer = Functions.GetInt(offset, mid.MemoryAddress)
         ' Example: Reverse writes &H54 and Seventh writes &H70. gear is not range-checked
         ' here, so only GearRatio members keep the write inside the gear fields.
-        Functions.SetFloat(CVehicleInfo.m_fGearReverse + 4 * CInt(gear), realHandling, Value)
+        Functions.SetFloat(CVehicleInfo.m_fGearReverse + 4 * gear, realHandling, Value)
     End Sub
 
     Shared Function getGearRatio(ByVal veh As GTA.Vehicle, ByVal gear As GearRatio) As Single
@@ -327,7 +327,7 @@ Public Class CHandlingData
         If (veh.Model.isBike()) Then
             offset = CVehicle.EntityOffset.CBikeHandlingStruct
         End If
-        Dim realHandling As Integer = Functions.GetInt(CInt(offset), mid.MemoryAddress)
-        Return Functions.GetFloat(CVehicleInfo.m_fGearReverse + 4 * CInt(gear), realHandling)
+        Dim realHandling As Integer = Functions.GetInt(offset, mid.MemoryAddress)
+        Return Functions.GetFloat(CVehicleInfo.m_fGearReverse + 4 * gear, realHandling)
     End Function
 End Class

@@ -35,11 +35,11 @@ Public Class CModelInfo
     ''' mOffsets is relative to the model info entry that MemBiter resolves from modelID.
     ''' </summary>
     Shared Function readModelInfoInt(ByVal modelID As Integer, ByVal mOffsets As ModelOffsets) As Integer
-        Return Functions.getModelInfoInt(modelID, 23032752, CInt(mOffsets))
+        Return Functions.getModelInfoInt(modelID, 23032752, mOffsets)
     End Function
 
     Shared Function readModelInfoFloat(ByVal modelID As Integer, ByVal mOffsets As ModelOffsets) As Single
-        Return Functions.getModelInfoFloat(modelID, 23032752, CInt(mOffsets))
+        Return Functions.getModelInfoFloat(modelID, 23032752, mOffsets)
     End Function
 
     ''' <summary>
@@ -47,7 +47,7 @@ Public Class CModelInfo
     ''' their values.
     ''' </summary>
     Shared Sub writeModelInfoByte(ByVal modelID As Integer, ByVal mOffsets As ModelOffsets, ByVal value As Integer)
-        Functions.setModelInfoInt(modelID, 23032752, CInt(mOffsets), (readModelInfoInt(modelID, mOffsets) And &HFFFFFF00) Or (value And &HFF))
+        Functions.setModelInfoInt(modelID, 23032752, mOffsets, (readModelInfoInt(modelID, mOffsets) And &HFFFFFF00) Or (value And &HFF))
     End Sub
 
     ''' <summary>
@@ -55,11 +55,11 @@ Public Class CModelInfo
     ''' such as CollisionData.
     ''' </summary>
     Shared Sub writeModelInfoInt(ByVal modelID As Integer, ByVal mOffsets As ModelOffsets, ByVal value As Integer)
-        Functions.setModelInfoInt(modelID, 23032752, CInt(mOffsets), value)
+        Functions.setModelInfoInt(modelID, 23032752, mOffsets, value)
     End Sub
 
     Shared Sub writeModelInfoFloat(ByVal modelID As Integer, ByVal mOffsets As ModelOffsets, ByVal value As Single)
-        Functions.setModelInfoFloat(modelID, 23032752, CInt(mOffsets), value)
+        Functions.setModelInfoFloat(modelID, 23032752, mOffsets, value)
     End Sub
 
 
@@ -70,8 +70,8 @@ Public Class CModelInfo
     Shared Function getModelInfoFloat(ByVal mdoelId As Integer) As Single
         Dim mid As GTA.base.iAddressableObject = GTA.Game.LocalPlayer.Character.CurrentVehicle
         Dim modelID As Integer = Functions.GetByte(CEntity.EntityOffset.ModelID, mid.MemoryAddress)
-        Dim handlingIndex As Integer = readModelInfoInt(CInt(modelID), CModelInfo.ModelOffsets.HandlingIndex)
-        GTA.Game.Console.Print(CStr(handlingIndex))
+        Dim handlingIndex As Integer = readModelInfoInt(modelID, CModelInfo.ModelOffsets.HandlingIndex)
+        GTA.Game.Console.Print(handlingIndex)
         Dim mhandling As Integer = Functions.getAddressOfArray(handlingIndex)
         Return 0
     End Function

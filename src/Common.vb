@@ -165,7 +165,6 @@ Module Common
                         End If
                     End If
                 End If
-                codeSwitchAction = Nothing
             End If
         End Sub
     End Class
@@ -206,12 +205,12 @@ Module Common
     ''' </summary>
     Public Function getDefaultCopModel() As Model
         Dim ModelID As New Native.Pointer(GetType(Model))
-        Dim response As Integer = Native.Function.Call(Of Integer)("GET_CURRENT_BASIC_COP_MODEL", ModelID)
+        Native.Function.Call(Of Integer)("GET_CURRENT_BASIC_COP_MODEL", ModelID)
         Return CType(ModelID.Value, Model)
     End Function
     Public Function getCurrentCopModel() As Model
         Dim ModelID As New Native.Pointer(GetType(Model))
-        Dim response As Integer = Native.Function.Call(Of Integer)("GET_CURRENT_COP_MODEL", ModelID)
+        Native.Function.Call(Of Integer)("GET_CURRENT_COP_MODEL", ModelID)
         Return CType(ModelID.Value, Model)
     End Function
     Public Sub GiveDelayedWeaponToChar(ByVal Character As Ped, ByVal weapID As Weapon, ByVal Ammo As Integer)

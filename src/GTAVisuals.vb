@@ -33,17 +33,11 @@ Public Class VisualEffect
     ''' evolved through this class.
     ''' </summary>
     Public Shared Sub Trigger(ByVal EffectName As String, ByVal Position As Vector3, Optional ByVal Size As Single = 1, Optional ByVal RotX As Single = 0.0F, Optional ByVal RotY As Single = 0.0F, Optional ByVal RotZ As Single = 0.0F)
-        Dim val As Integer = Native.Function.Call(Of Integer)("TRIGGER_PTFX", EffectName, Position.X, Position.Y, Position.Z, RotX, RotY, RotZ, Size)
-        If (val <> -1) Then
-            val = 0
-        End If
+        Native.Function.Call(Of Integer)("TRIGGER_PTFX", EffectName, Position.X, Position.Y, Position.Z, RotX, RotY, RotZ, Size)
     End Sub
 
     Public Shared Sub TriggerOnVehicle(ByVal veh As Vehicle, ByVal EffectName As String, ByVal Position As Vector3, Optional ByVal Size As Single = 1, Optional ByVal RotX As Single = 0.0F, Optional ByVal RotY As Single = 0.0F, Optional ByVal RotZ As Single = 0.0F)
-        Dim val As Integer = Native.Function.Call(Of Integer)("TRIGGER_PTFX_ON_VEH", EffectName, veh, Position.X, Position.Y, Position.Z, RotX, RotY, RotZ, Size)
-        If (val <> -1) Then
-            val = 0
-        End If
+        Native.Function.Call(Of Integer)("TRIGGER_PTFX_ON_VEH", EffectName, veh, Position.X, Position.Y, Position.Z, RotX, RotY, RotZ, Size)
     End Sub
 
 
@@ -53,12 +47,11 @@ Public Class VisualEffect
         If (Rotation = New Vector3) Then
             val = Native.Function.Call(Of Integer)("START_PTFX_ON_PED_BONE", EffectName, TargetPed, Offset.X, Offset.Y, Offset.Z, 0, 1000.0F, 0, CInt(Bone), Size)
         Else
-            val = Native.Function.Call(Of Integer)("START_PTFX_ON_PED_BONE", EffectName, TargetPed, Offset.X, Offset.Y, Offset.Z, CType((Rotation.X), Single), CType((Rotation.Y), Single), CType((Rotation.Z), Single), CInt(Bone), Size)
+            val = Native.Function.Call(Of Integer)("START_PTFX_ON_PED_BONE", EffectName, TargetPed, Offset.X, Offset.Y, Offset.Z, Rotation.X, Rotation.Y, Rotation.Z, CInt(Bone), Size)
         End If
         ' A -1 result leaves Handle unchanged, so a failed start keeps any earlier handle.
         If (val <> -1) Then
             Handle = val
-            val = 0
         End If
     End Sub
     Public Sub Start(ByVal EffectName As String, ByVal Position As Vector3)
@@ -76,13 +69,9 @@ Public Class VisualEffect
     End Sub
 
     Public Sub StartOnObject(ByVal EffectName As String, ByVal ObjectName As GTA.Object, Optional ByVal Offset As Vector3 = Nothing, Optional ByVal EffectSize As Single = 1.0F)
-        If (Offset = New Vector3) Then
-            Offset = New Vector3(0.0F, 0.0F, 0.0F)
-        End If
         Dim val As Integer = Native.Function.Call(Of Integer)("START_PTFX_ON_OBJ", EffectName, ObjectName, Offset.X, Offset.Y, Offset.Z, 0.0F, 0.0F, 0.0F, EffectSize)
         If (val <> -1) Then
             Handle = val
-            val = 0
         End If
     End Sub
 

@@ -328,9 +328,6 @@ Public Class IVMBDrift : Inherits Script
         If SoundIndex = -1 Then
             SoundIndex = 0
         End If
-        If SoundIndex = -1 Then
-            Exit Sub
-        End If
 
         Dim nPos As GTA.Vector3 = Player.Character.Position
         If Player.Character.isSittingInVehicle Then
@@ -362,7 +359,7 @@ Public Class IVMBDrift : Inherits Script
 
             ' DIFFICULTY 0 leaves MIN_DRIFT_VALUE at whatever it held before.
             If DIFFICULTY > 0 Then
-                MIN_DRIFT_VALUE = CSng(DIFFICULTY / 10)
+                MIN_DRIFT_VALUE = DIFFICULTY / 10
             End If
 
             Game.Console.Print(MIN_DRIFT_VALUE)
