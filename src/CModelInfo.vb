@@ -47,7 +47,7 @@ Public Class CModelInfo
     ''' their values.
     ''' </summary>
     Shared Sub writeModelInfoByte(ByVal modelID As Integer, ByVal mOffsets As ModelOffsets, ByVal value As Integer)
-        Functions.setModelInfoInt(modelID, 23032752, mOffsets, (readModelInfoInt(modelID, mOffsets) And &HFFFFFF00) Or (value And &HFF))
+        writeModelInfoInt(modelID, mOffsets, (readModelInfoInt(modelID, mOffsets) And &HFFFFFF00) Or (value And &HFF))
     End Sub
 
     ''' <summary>
